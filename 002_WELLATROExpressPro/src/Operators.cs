@@ -2,8 +2,6 @@ using System;
 
 // Priorities, higher binds tighter: one-operand 12, ^ 11, * / % 10, + - 9, < > <= >= 8,
 // == = != <> 7, & 6, !& 5, | 4, && And 3, Xor 2, || Or 1.
-// A built-in that others derive from is registered before them in the parser, or shares their
-// priority, so a priority looked up by type finds the right operator either way.
 namespace WELLATRO.Express.Pro.Operators
 {
     /// <summary>

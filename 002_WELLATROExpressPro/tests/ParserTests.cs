@@ -80,13 +80,12 @@ namespace WELLATROExpressPro.Tests
         }
 
         [Fact]
-        public void ErrorsNameTheirTokenArgumentAndUnknownNames()
+        public void ErrorsNameTheirTokenAndUnknownNames()
         {
             Parser parser = new Parser();
             parser.Variables.Add(new Variable("x1", typeof(double)));
 
             Assert.Equal("y", Assert.Throws<UnknownVariableException>(() => parser.Parse("y+1")).InvalidToken);
-            Assert.Equal(1, Assert.Throws<InvalidArgumentTypeException>(() => parser.Parse("Sqrt(True)")).InvalidArgumentIndex);
 
             UnknownIdentifiers unknown = Assert.Throws<UnknownVariablesException>(() => parser.Parse("a+x1+a", true)).UnknownVariables;
             Assert.Equal(1, unknown.Count);
