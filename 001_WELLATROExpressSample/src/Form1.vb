@@ -74,7 +74,7 @@ Public Class Form1
             ' A position of -1 means the error has no character location, so no token or caret is
             ' reported.
             If pex.InvalidCharacterPosition > -1 Then
-                sError &= vbNewLine & "\n" & _
+                sError &= vbNewLine & _
                     "Invalid token: " & pex.InvalidToken.ToString & vbNewLine & _
                     "Character position: " & pex.InvalidCharacterPosition.ToString
             End If

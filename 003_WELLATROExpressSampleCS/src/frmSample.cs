@@ -156,7 +156,7 @@ namespace WELLATROExpressSampleCS
 			this.lblX1.Name = "lblX1";
 			this.lblX1.Size = new System.Drawing.Size(59, 16);
 			this.lblX1.TabIndex = 3;
-			this.lblX1.Text = "x1 (Double";
+			this.lblX1.Text = "x1 (Double)";
 			// 
 			// lblVariables
 			// 
