@@ -98,16 +98,16 @@ Public Class Form1
         ' Evaluate only after a successful parse; otherwise m_oExpressionTree is Nothing or left
         ' from an earlier expression.
         If bFoundError = False Then
-            'Assign values and pass them into ExpressionTree.Evaluate function.
-            m_aValues(0) = Convert.ToDouble(txtX1.Text)
-            m_aValues(1) = Convert.ToDateTime(txtX2.Text)
-            m_aValues(2) = txtX3.Text
-            ' Index 0 of cmbX4 is "true", so the comparison turns the selection into the Boolean
-            ' value of x4.
-            m_aValues(3) = Me.cmbX4.SelectedIndex = CInt(0)
-            m_aValues(4) = New CustomerData(txtX5first.Text, txtX5last.Text)
-
             Try
+                'Assign values and pass them into ExpressionTree.Evaluate function.
+                m_aValues(0) = Convert.ToDouble(txtX1.Text)
+                m_aValues(1) = Convert.ToDateTime(txtX2.Text)
+                m_aValues(2) = txtX3.Text
+                ' Index 0 of cmbX4 is "true", so the comparison turns the selection into the Boolean
+                ' value of x4.
+                m_aValues(3) = Me.cmbX4.SelectedIndex = CInt(0)
+                m_aValues(4) = New CustomerData(txtX5first.Text, txtX5last.Text)
+
                 txtResult.Text = m_oExpressionTree.Evaluate(m_aValues).ToString
             Catch pex As EvaluateException
                 MessageBox.Show(pex.Message)

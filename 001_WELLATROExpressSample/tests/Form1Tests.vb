@@ -19,6 +19,18 @@ Public Class Form1Tests
             form.Controls("txtExpression").Text = "GetFullName(myCustomer, x4) + "" was here on "" + Format(x2, ""MM/dd/yyyy"")"
             btnCalculate.PerformClick()
             Assert.Equal("Doe, John" & sWasHere, form.Controls("txtResult").Text)
+
+            ' A value of x1 that is not a number is reported in a message box, not thrown.
+            form.Controls("txtX1").Text = "abc"
+            Dim bShown As Boolean = False
+            Using tmrClose As New Timer() With {.Interval = 100, .Enabled = True}
+                AddHandler tmrClose.Tick, Sub()
+                                              Dim oBox As Form = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f IsNot form)
+                                              If oBox IsNot Nothing Then bShown = True : oBox.Close()
+                                          End Sub
+                btnCalculate.PerformClick()
+            End Using
+            Assert.True(bShown)
         End Using
     End Sub
 

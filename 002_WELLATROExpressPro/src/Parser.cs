@@ -988,10 +988,11 @@ namespace WELLATRO.Express.Pro
                                     && !bCollectUnknownVariables)
                                     throw new UnknownVariableException(previousToken.position, previousToken.token);
                                 break;
-                            // ")" or a list separator right after "(" marks an empty argument
-                            // list. A list separator there, as in "f(,1)", is still rejected just
-                            // below.
+                            // ")" right after "(" marks an empty argument list. A list separator
+                            // there, as in "f(,1)", is an empty leading argument and is rejected.
                             case ItemType.OpeningParen:
+								if (nextToken.type == ItemType.Comma)
+									throw new InvalidTermLocationException(nextToken.position, nextToken.token);
 								bUnnecessaryParenthesis = true;
 								break;					
 							case ItemType.Comma:

@@ -284,11 +284,12 @@ namespace WELLATROExpressSampleCS
 			m_cParser.Variables.Add(new Variable("x5", typeof(double)));
 
 			// Initialize controls
-			txtX1.Text = "1.050";
-			txtX2.Text = "2.050";
+			// Decimal defaults are written in the current culture, as Convert reads them back.
+			txtX1.Text = 1.05.ToString("0.000");
+			txtX2.Text = 2.05.ToString("0.000");
 			txtX3.Text = "3";
 			txtX4.Text = "1";
-			txtX5.Text = "5.0";
+			txtX5.Text = 5.0.ToString("0.0");
 			txtExpression.Text = "sum(x5, x2) + min(x3, x4)";
 			// Evaluation needs a parsed tree, so Calculate stays off until Parse is clicked.
 			btnCalculate.Enabled = false;
@@ -368,8 +369,8 @@ namespace WELLATROExpressSampleCS
 				MessageBox.Show(Ex.Message);
 			}
 			
-			// Enable calculate button
-			btnCalculate.Enabled = true;
+			// Enable calculate button once a tree is parsed
+			btnCalculate.Enabled = m_oExpressionTree != null;
 		}
 
 		private void btnCalculate_Click(object sender, System.EventArgs e)
