@@ -1085,15 +1085,15 @@ namespace WELLATRO.Express.Pro
                 // Check unknown variable list.
                 if (bCollectUnknownVariables && previousToken.type == ItemType.Identifier)
                 {
-                    int boolIndex = -1;
+                    int foundIndex = -1;
                     for (int unkNameIndex = 0; unkNameIndex < unknownIdentifierList.Count; unkNameIndex++)
                     {
                         if (string.Compare(previousToken.token, unknownIdentifierList[unkNameIndex].Name, true) == 0)
-                            boolIndex = unkNameIndex;
+                            foundIndex = unkNameIndex;
                     }
 
-                    if (boolIndex != -1)
-                        unknownIdentifierList[boolIndex].AddPosition(previousToken.position);
+                    if (foundIndex != -1)
+                        unknownIdentifierList[foundIndex].AddPosition(previousToken.position);
                     else
                         unknownIdentifierList.Add(new UnknownIdentifier(previousToken.token, previousToken.position));
 
@@ -1292,11 +1292,11 @@ namespace WELLATRO.Express.Pro
              
             ExpressionTree expressionTree = new ExpressionTree(m_cVariablesCache, parsedExpression);
 
-            int iError, iPosition;
-            if (!expressionTree.Validate(out iError, out iPosition))
+            int iPosition, iArgument;
+            if (!expressionTree.Validate(out iPosition, out iArgument))
             {
-                // The reported position is increased by one, so it reads as one-based.
-                throw new InvalidArgumentTypeException(iError, iPosition + 1);
+                // The reported argument index is increased by one, so it reads as one-based.
+                throw new InvalidArgumentTypeException(iPosition, iArgument + 1);
             }
 
             // The postfix list is regrouped into nested expression items only after validation has
