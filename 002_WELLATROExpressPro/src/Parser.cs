@@ -727,14 +727,14 @@ namespace WELLATRO.Express.Pro
                 token.position = nPos;
                 nPos++;				
 			}
-            else if(cSymbol == '[')
+            else if(cSymbol == OpeningSquareBracket)
             {
                 token.type = ItemType.OpeningSquareBracket;
                 token.token = cSymbol.ToString();
                 token.position = nPos;
                 nPos++;
             }
-            else if (cSymbol == ']')
+            else if (cSymbol == ClosingSquareBracket)
             {
                 token.type = ItemType.ClosingSquareBracket;
                 token.token = cSymbol.ToString();
