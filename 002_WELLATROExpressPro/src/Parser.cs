@@ -808,12 +808,12 @@ namespace WELLATRO.Express.Pro
 			
 			if (Text.Trim() == "")
 				throw new EmptyExpressionException();
-			int nPos; nPos = 0;
-			int nCountParenthesis; nCountParenthesis = 0;
+			int nPos = 0;
+			int nCountParenthesis = 0;
             int firstParenthesis = -1;
-			bool bUnnecessaryParenthesis; bUnnecessaryParenthesis = false;
-			bool bSquareBracketParenthesis; bSquareBracketParenthesis = false;
-			int nSquareBracketParenthesis; nSquareBracketParenthesis = -1;
+			bool bUnnecessaryParenthesis = false;
+			bool bSquareBracketParenthesis = false;
+			int nSquareBracketParenthesis = -1;
 			FunctionInfo Function;
 			ItemInfo Item;
 			ArrayList parsedExpression = new ArrayList(0);
@@ -1596,7 +1596,7 @@ namespace WELLATRO.Express.Pro
         private void AddToPolsca(ItemType nItemType, object oValue, int nPosition, ArrayList aPolscaFormula)
         {
 
-            ItemInfo token; token = new ItemInfo();					                       
+            ItemInfo token = new ItemInfo();					                       
             switch(nItemType)
             {
                 case ItemType.Literal:
@@ -1621,8 +1621,8 @@ namespace WELLATRO.Express.Pro
         private void AddToPolsca(ItemType nItemType, int nIndex, int nPosition, 
              ArrayList aPolscaFormula, ArrayList aStack)
         {
-            ItemInfo token; token = new ItemInfo();
-            ItemInfo nextItem; nextItem = new ItemInfo();						
+            ItemInfo token = new ItemInfo();
+            ItemInfo nextItem = new ItemInfo();						
             bool bln;			
             switch(nItemType)
             {
@@ -1709,7 +1709,7 @@ namespace WELLATRO.Express.Pro
         private int AddToPolsca(ItemType nItemType, int nIndex, int nPosition,
              ArrayList aPolscaFormula)
         {
-            ItemInfo token; token = new ItemInfo();
+            ItemInfo token = new ItemInfo();
             int index = 0;
             switch(nItemType)
             {
@@ -1734,8 +1734,8 @@ namespace WELLATRO.Express.Pro
         /// </remarks>
         private void AddToPolsca(ItemType nItemType, ArrayList aPolscaFormula, ArrayList aStack)
         {
-            ItemInfo token; token = new ItemInfo();
-            ItemInfo nextItem; nextItem = new ItemInfo();
+            ItemInfo token = new ItemInfo();
+            ItemInfo nextItem = new ItemInfo();
             switch(nItemType)
             {
                 case ItemType.OpeningParen:
