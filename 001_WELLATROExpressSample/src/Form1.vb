@@ -105,7 +105,7 @@ Public Class Form1
                 m_aValues(2) = txtX3.Text
                 ' Index 0 of cmbX4 is "true", so the comparison turns the selection into the Boolean
                 ' value of x4.
-                m_aValues(3) = Me.cmbX4.SelectedIndex = CInt(0)
+                m_aValues(3) = Me.cmbX4.SelectedIndex = 0
                 m_aValues(4) = New CustomerData(txtX5first.Text, txtX5last.Text)
 
                 txtResult.Text = m_oExpressionTree.Evaluate(m_aValues).ToString
